@@ -208,6 +208,15 @@ Public Class clsStaticParameterRENVOLIN
     End Property
 
     ''' <summary>
+    ''' Seconds the service waits between two polls for pending requests.
+    ''' </summary>
+    Public Shared ReadOnly Property PollIntervalSeconds() As String
+        Get
+            Return GetConfigValue("PollIntervalSeconds")
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Returns the AppSettings value for the key. When iValueLenth is not -1, Left keeps at most
     ''' that many characters. For example, BrCode with length 4 and a six-character value returns
     ''' the first four. If reading fails, the error is logged and the value read so far is returned
