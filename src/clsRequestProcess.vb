@@ -73,10 +73,10 @@ Public Class clsRequestProcess
 
             Dim iLinkStatus As Int32
 
-            Try
-                ' The catch surrounds the whole loop, so an exception on one row skips the rest of
-                ' that group's rows; rows already handed over are not retried.
-                For i = 0 To tblRequestList.Rows.Count - 1
+            ' The catch is inside the loop, so an exception on one row is logged and the group's
+            ' later rows still run; rows already handed over are not retried.
+            For i = 0 To tblRequestList.Rows.Count - 1
+                Try
                     ' LoadXml replaces the entire content of the reused document, so nothing from
                     ' the previous row carries over.
                     xmlDocRENVOLINRequest.LoadXml(Convert.ToString(tblRequestList.Rows(i)("Request_XML")))
@@ -88,10 +88,10 @@ Public Class clsRequestProcess
                     xmlDocRENVOLINResponse = objXmlTransform.RequesXmlTransformation(xmlDocRENVOLINRequest, iRequest_Interface_Mode, iRequestId)
 
 
-                Next
-            Catch ex As Exception
-                clsWriteErrorLog.WriteLogFilethrd("RENVOLIN Service : ProcessRequest ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source, "", "", "")
-            End Try
+                Catch ex As Exception
+                    clsWriteErrorLog.WriteLogFilethrd("RENVOLIN Service : ProcessRequest ", ex.StackTrace, Err.Number, ex.Message & " Source : " & ex.Source, "", "", "")
+                End Try
+            Next
 
         Finally
             If System.Threading.Thread.CurrentThread.IsAlive Then

@@ -885,7 +885,7 @@ Public Class clsXMLtransformation
             Dim nodeList As XmlNodeList = xmlComeFromIntegra.GetElementsByTagName("Data")
 
             For Each cnode As XmlElement In nodeList
-                strDataContent.AppendFormat(cnode.OuterXml)
+                strDataContent.Append(cnode.OuterXml)
             Next
 
             FXRATE = AddXMLNode(xmlDocRENVOLINRequest, parentNodeDataBlock, "FXRATE", "")
@@ -927,7 +927,7 @@ Public Class clsXMLtransformation
             ' 0000000000000025000.
             payingAmount = ChangeAmount20Digit(payingAmount).Replace(".", "")
             For Each cnode As XmlElement In nodeList
-                strDataContent.AppendFormat(cnode.OuterXml)
+                strDataContent.Append(cnode.OuterXml)
             Next
 
             SwiftMsg = AddXMLNode(xmlDocRENVOLINRequest, parentNodeDataBlock, "SWTGEN", "")
@@ -1428,7 +1428,7 @@ Public Class clsXMLtransformation
                         AcErrorDesc = GetErrorDescByRespCode(AcRespCode)
                         AcRespStatus = nodeACEAS("RespStatus").InnerText.Trim()
                         AcStatus = GetStatusRENVOLINResponse(AcRespStatus)
-                        If iRespStatus = "S" Then
+                        If AcStatus = "S" Then
 
                             IsBlocked = nodeACEAS("IsBlocked").InnerText.Trim()
                             IsDeceased = nodeACEAS("IsDeceased").InnerText.Trim()
@@ -2374,17 +2374,15 @@ Public Class clsXMLtransformation
                 nodeResStatus = AddXMLNode(xmlDocRENVOLINRespToIntegraRes, nodeFXRATERateData, "ResStatus", GetErrorDescByRespCode(strRespCode))
                 nodeERRORDESC = AddXMLNode(xmlDocRENVOLINRespToIntegraRes, nodeFXRATERateData, "ErrorDesc", GetErrorDescByRespCode(strRespCode))
 
-                ' On every pass the output Header is overwritten with the children of the reply's
-                ' first Header, and AddDataHeadInIntegraResXML adds another DataHead, so N rows
-                ' give N DataHead copies under Data and one Header.
+                ' A single DataHead goes under Data; on every pass the output Header is overwritten
+                ' with the children of the reply's first Header, so N rows give one Header.
+                'generate the INT_response_Data XMl
+                AddDataHeadInIntegraResXML(xmlDocRENVOLINRespToIntegraRes, xmlDocRENVOLINResponse, nodeFXRATERateData)
+
                 For Each innerNode As XmlNode In nodeList
 
                     'generate the header tag
                     nodeHeader.InnerXml = xmlDocRENVOLINResponse.GetElementsByTagName("Header").Item(0).InnerXml
-
-
-                    'generate the INT_response_Data XMl
-                    AddDataHeadInIntegraResXML(xmlDocRENVOLINRespToIntegraRes, xmlDocRENVOLINResponse, nodeFXRATERateData)
 
 
                     ' One DataDetail is appended per reply row, in reply order.
@@ -2402,11 +2400,10 @@ Public Class clsXMLtransformation
                     strRespStatus = innerNode("RespStatus").InnerText.Trim()
                     cStatus = GetStatusRENVOLINResponse(strRespStatus)
 
-                    ' This test uses the header status, which is already S inside this branch, so
-                    ' every row is written with Currency, CurrencyDesc, RmtSellRate as Rate, and
-                    ' Status S; each row must have those elements as well as RespCode and
-                    ' RespStatus, or the whole answer becomes the error document.
-                    If (iRespStatus = "S") Then
+                    ' A row whose own status is S is written with Currency, CurrencyDesc,
+                    ' RmtSellRate as Rate, and Status S, and must have those elements as well as
+                    ' RespCode and RespStatus, or the whole answer becomes the error document.
+                    If (cStatus = "S") Then
 
 
                         strCurCode = innerNode("Currency").InnerText.Trim()
@@ -2655,8 +2652,8 @@ Public Class clsXMLtransformation
     ''' <summary>
     ''' Reads the text of one element by a path that starts below the root. The root's local name is
     ''' put in front, so for a root named Reply the path /Header/HostStatus becomes
-    ''' Reply/Header/HostStatus, which matches only the root's own Header child. Because the result
-    ''' is InnerXml, escaped characters come back escaped, for example A&amp;amp;B.
+    ''' Reply/Header/HostStatus, which matches only the root's own Header child. The result is the
+    ''' element's text, so escaped characters come back unescaped.
     ''' </summary>
     Private Function GetSingleNodeTextbyNodePath(ByVal xmlDocfromIntegra As System.Xml.XmlDocument, ByVal strNodePath As String) As String
         Dim strNodeText As String
@@ -2670,7 +2667,7 @@ Public Class clsXMLtransformation
         brSingleNode = xmlDocfromIntegra.SelectSingleNode(strNodePath)
         ' When no node matches, SelectSingleNode returns Nothing and this line throws, so every
         ' caller depends on the element being present or on its own catch.
-        strNodeText = brSingleNode.InnerXml
+        strNodeText = brSingleNode.InnerText
 
         Return strNodeText
     End Function
@@ -2742,7 +2739,7 @@ Public Class clsXMLtransformation
         Dim nodeChild As XmlNode
         nodeChild = node.SelectSingleNode(strNodePath)
 
-        Return nodeChild.InnerXml
+        Return nodeChild.InnerText
     End Function
 
 #End Region

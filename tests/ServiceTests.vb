@@ -43,6 +43,25 @@ Public Class ServiceTests
         Assert.Contains("ProcessRequest", LogText())
     End Sub
 
+    <Fact>
+    Public Sub ARowThatFailsLeavesTheLaterRowsOfItsSourceToRun()
+        Dim strSource As String = Guid.NewGuid().ToString("N")
+        Dim iBadId As Integer = InsertRequest(3, "<INT_Request_AccountBalance><Data>", strSource)
+        Try
+            Dim iId As Integer = InsertRequest(3, Input("INT_Request_AccountBalance", "<AccountNo>0001100200001</AccountNo>"), strSource)
+            Assert.True(ProcessUntil(iId, 3))
+        Finally
+            Scalar("DELETE FROM tblRequest WHERE ID = @p0", iBadId)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AnAmpersandReachesTheHostEscapedOnce()
+        Dim iId As Integer = InsertRequest(4, Input("INT_Request_AccountHold", "<AccountNo>0001100200001</AccountNo><AccCurr>AED</AccCurr><RefDesc1>HOLD &amp; CO</RefDesc1><RefDesc2>TEST</RefDesc2><HoldExpiryDate>31122027</HoldExpiryDate><Amount>250.00</Amount>"))
+        Assert.True(ProcessUntil(iId, 3))
+        Assert.Contains(">HOLD &amp; CO<", StoredXml(iId, 2))
+    End Sub
+
     ''' <summary>
     ''' Production: the request goes to the request queue folder, and the reply that the host (here
     ''' the test) puts in the response queue is stored as received and converted.
@@ -52,14 +71,32 @@ Public Class ServiceTests
     <InlineData("R", "E001", "<Status>F</Status><ErrorDesc>Request rejected by the host</ErrorDesc>")>
     Public Sub ProductionAnswersFromTheQueue(ByVal strHostStatus As String, ByVal strCode As String, ByVal strExpected As String)
         Dim strReply As String = File.ReadAllText("Stub/EXRATE-Response.xml").Replace("<HostStatus>S</HostStatus><HostResponseCode>000</HostResponseCode>", "<HostStatus>" & strHostStatus & "</HostStatus><HostResponseCode>" & strCode & "</HostResponseCode>")
-        Dim strIn As String = Path.Combine("Queues", "HOSTQM", "RENVOLIN.RESPONSE")
-        Directory.CreateDirectory(strIn)
-        File.WriteAllText(Path.Combine(strIn, "reply.xml"), strReply)
+        QueueReply(strReply)
         Dim iId As Integer = InsertRequest(2, Input("INT_Request_CurrencyRate", "<FromCurrency>USD</FromCurrency><ToCurrency>AED</ToCurrency><TransactionType>B</TransactionType>"))
         Assert.True(ProcessUntil(iId, 3, True))
         Assert.Contains(Directory.GetFiles(Path.Combine("Queues", "INTQM", "RENVOLIN.REQUEST")), Function(f) File.ReadAllText(f) = StoredXml(iId, 2))
         Assert.Equal(strReply, StoredXml(iId, 3))
         Assert.Contains(strExpected, StoredXml(iId, 1))
+    End Sub
+
+    ''' <summary>
+    ''' A reply whose header succeeds but one of whose account or rate rows failed: that row is
+    ''' answered F with its own error, the others S, under at most one DataHead.
+    ''' </summary>
+    <Theory>
+    <InlineData(1, "INT_Request_BankDetails", "<CustID>100200</CustID>", "ACEAS-ACEAU-Response.xml", "//ACEAS/Data", "<Data><Status>F</Status><ErrorDesc>Request rejected by the host</ErrorDesc></Data>")>
+    <InlineData(62, "INT_Request_ExchangeRate", "<Currency>USD</Currency>", "FXRATE-REQUEST_FUll-Response.xml", "//FXRATE/Data[2]", "<Rate>3.6750</Rate><Status>S</Status><ErrorDesc>Success</ErrorDesc></DataDetail><DataDetail><Status>F</Status><ErrorDesc>Request rejected by the host</ErrorDesc></DataDetail>")>
+    Public Sub ProductionKeepsEachRowsOwnStatus(ByVal iMode As Integer, ByVal strRoot As String, ByVal strData As String, ByVal strStubFile As String, ByVal strFailedRow As String, ByVal strExpected As String)
+        Dim xmlReply As New Xml.XmlDocument
+        xmlReply.Load(Path.Combine("Stub", strStubFile))
+        xmlReply.SelectSingleNode(strFailedRow & "/RespStatus").InnerText = "R"
+        xmlReply.SelectSingleNode(strFailedRow & "/RespCode").InnerText = "E001"
+        QueueReply(xmlReply.OuterXml)
+        Dim iId As Integer = InsertRequest(iMode, Input(strRoot, strData))
+        Assert.True(ProcessUntil(iId, 3, True))
+        Dim strAnswer As String = StoredXml(iId, 1)
+        Assert.Contains(strExpected, strAnswer)
+        Assert.Equal(strAnswer.IndexOf("<DataHead>"), strAnswer.LastIndexOf("<DataHead>"))
     End Sub
 
     <Fact>

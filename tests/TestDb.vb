@@ -17,11 +17,21 @@ Module TestDb
     End Function
 
     ''' <summary>
-    ''' Puts a pending request in, from a source of its own, and returns its ID.
+    ''' Puts a pending request in, from the given source or else from a source of its own, and returns
+    ''' its ID.
     ''' </summary>
-    Public Function InsertRequest(ByVal iMode As Integer, ByVal strXml As String) As Integer
-        Return Convert.ToInt32(Scalar("INSERT INTO tblRequest (Request_XML, Interface_Mode, Request_CreatedFrom) VALUES (@p0, @p1, @p2); SELECT LAST_INSERT_ID()", strXml, iMode, Guid.NewGuid().ToString("N")))
+    Public Function InsertRequest(ByVal iMode As Integer, ByVal strXml As String, Optional ByVal strSource As String = Nothing) As Integer
+        Return Convert.ToInt32(Scalar("INSERT INTO tblRequest (Request_XML, Interface_Mode, Request_CreatedFrom) VALUES (@p0, @p1, @p2); SELECT LAST_INSERT_ID()", strXml, iMode, If(strSource, Guid.NewGuid().ToString("N"))))
     End Function
+
+    ''' <summary>
+    ''' Puts the host's reply in the response queue folder, for a Production poll to take.
+    ''' </summary>
+    Public Sub QueueReply(ByVal strReply As String)
+        Dim strIn As String = Path.Combine("Queues", "HOSTQM", "RENVOLIN.RESPONSE")
+        Directory.CreateDirectory(strIn)
+        File.WriteAllText(Path.Combine(strIn, "reply.xml"), strReply)
+    End Sub
 
     Public Function Input(ByVal strRoot As String, ByVal strData As String) As String
         Return "<" & strRoot & "><Header><AppUserId>user1</AppUserId><MachineId>PC01</MachineId><MachineIP>127.0.0.1</MachineIP></Header><Data>" & strData & "</Data></" & strRoot & ">"
