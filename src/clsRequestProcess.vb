@@ -71,8 +71,6 @@ Public Class clsRequestProcess
         Dim xmlDocRENVOLINResponse As New XmlDocument
         Try
 
-            Dim iLinkStatus As Int32
-
             ' The catch is inside the loop, so an exception on one row is logged and the group's
             ' later rows still run; rows already handed over are not retried.
             For i = 0 To tblRequestList.Rows.Count - 1
@@ -83,7 +81,6 @@ Public Class clsRequestProcess
                     iRequestId = Convert.ToInt32(tblRequestList.Rows(i)("ID"))
                     iRequest_Interface_Mode = Convert.ToInt32(tblRequestList.Rows(i)("Interface_Mode"))
 
-                    iLinkStatus = 0
                     Dim objXmlTransform As New clsXMLtransformation
                     xmlDocRENVOLINResponse = objXmlTransform.RequesXmlTransformation(xmlDocRENVOLINRequest, iRequest_Interface_Mode, iRequestId)
 

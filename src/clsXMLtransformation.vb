@@ -175,7 +175,7 @@ Public Class clsXMLtransformation
     ''' </summary>
     Private Function CreateRequestHeaderBockXml(ByVal xmlDocRENVOLINRequest As System.Xml.XmlDocument, ByVal parentNodeHeader As System.Xml.XmlElement, ByVal xmlComeFromIntegra As System.Xml.XmlDocument, ByVal iInterface_Mode As Integer) As Boolean
         Try
-            Dim TxnType, Country, Channelid As String
+            Dim Country, Channelid As String
             Dim ChannelType, ChannelUserId, TxnDate, TxnTime, TxnRefNum As String
             Dim ServiceId, ModuleId, BrCode, HostUserId, MachineId, MachineRef As String
             Dim VersionNum, BatchId As String
@@ -502,8 +502,8 @@ Public Class clsXMLtransformation
     ''' </summary>
     Private Function CreateRequestDataBlockAccountBalanceTransferXml(ByVal xmlDocRENVOLINRequest As System.Xml.XmlDocument, ByVal parentNodeDataBlock As System.Xml.XmlElement, ByVal xmlComeFromIntegra As System.Xml.XmlDocument) As Boolean
         Try
-            Dim AcNum, TxnType, TxnCur As String
-            Dim TxnAmount, SetTxnRef As String
+            Dim AcNum, TxnCur As String
+            Dim TxnAmount As String
             Dim TxnCode, Nar1, Nar2 As String
             Dim Nar3, Nar4, DocNum As String
             Dim TxnCode2 As String
@@ -593,7 +593,7 @@ Public Class clsXMLtransformation
     ''' </summary>
     Private Function CreateRequestDataBlockAccountBalanceTransferXml_1(ByVal xmlDocRENVOLINRequest As System.Xml.XmlDocument, ByVal parentNodeDataBlock As System.Xml.XmlElement, ByVal xmlComeFromIntegra As System.Xml.XmlDocument) As Boolean
         Try
-            Dim DbAcNum, CrAcNum, DocNum, TxnCode, Nar1, Nar2, Nar3, Nar4 As String
+            Dim DbAcNum, CrAcNum, DocNum As String
             Dim DbTxnCur, CrTxnCur As String
             Dim ExRate, DbTxnAmount, CrTxnAmount As String
             Dim IsForceDebit As String
@@ -705,8 +705,8 @@ Public Class clsXMLtransformation
     ''' </summary>
     Private Function CreateRequestDataBlockFundTransfer(ByVal xmlDocRENVOLINRequest As System.Xml.XmlDocument, ByVal parentNodeDataBlock As System.Xml.XmlElement, ByVal xmlComeFromIntegra As System.Xml.XmlDocument) As Boolean
         Try
-            Dim DbAcNum, CrAcNum, DocNum, TxnCode, Nar1, Nar2, Nar3, Nar4 As String
-            Dim DbTxnCur, CrTxnCur, DbTxnAccountCur, CrTxnAccountCur As String
+            Dim DbAcNum, CrAcNum, DocNum As String
+            Dim DbTxnCur, CrTxnCur As String
             Dim DbTxnAmount, CrTxnAmount, ExRate As String
             Dim IsForceDebit As String
             Dim DbTxnCode, CrTxnCode As String
@@ -916,7 +916,6 @@ Public Class clsXMLtransformation
 
             Dim strDataContent As New System.Text.StringBuilder
             Dim SwiftMsg As System.Xml.XmlElement
-            Dim node As System.Xml.XmlElement
             Dim nodeList As XmlNodeList = xmlComeFromIntegra.GetElementsByTagName("Data")
             ' Both values are read from the input before copying, so the replacements below are
             ' built from the caller's original text.
@@ -1138,17 +1137,9 @@ Public Class clsXMLtransformation
         Dim CustDetailStat1 As String
         Dim CustACreateStat As String
 
-        Dim strStatusNodePathC As String
-        Dim strStatusNodePathA As String
-        Dim strErrorNodePathA As String
 
-        Dim CustDetailStatNode1 As String
-        Dim CustDetailErrNode1 As String
-        Dim CustACreateStatNode As String
-        Dim CustACreateErrNode As String
 
         Dim ErrorDesc As String
-        Dim Status As String
 
         Try
 
@@ -1349,16 +1340,12 @@ Public Class clsXMLtransformation
     Private Function RENVOLINRespToIntegraResBankCreation(ByVal xmlDocRENVOLINResponse As System.Xml.XmlDocument, ByVal xmlComeFromIntegra As System.Xml.XmlDocument, ByVal iInterface_Mode As Integer) As System.Xml.XmlDocument
         Dim xmlDocRENVOLINRespToIntegraRes As New System.Xml.XmlDocument
         Dim nodeRoot As System.Xml.XmlElement
-        Dim nodeData As System.Xml.XmlElement
         Dim nodeHeader As System.Xml.XmlElement
         Dim strRootElement As String
         Dim strErrorDesc As String = ""
-        Dim strStatusNodePath As String
-        Dim strErrorNodePath As String
 
         Dim strStatusNode As String
         Dim strErrorNode As String
-        Dim strStatus As String
 
         Dim strRespCode As String
         Dim strRespStatus As String
@@ -1366,8 +1353,6 @@ Public Class clsXMLtransformation
         Dim iRespStatus As Char
 
         'Response Variables
-        Dim AccountNo As String
-        Dim ClientName As String
         Dim AcNum As String
         Dim CustName As String
         Dim AcType As String
@@ -1445,9 +1430,6 @@ Public Class clsXMLtransformation
                                 isBankPOA = "N"
                             End If
 
-                            ClientName = nodeACEAS("AcNum").InnerText
-                            ClientName = nodeACEAS("CustName").InnerText
-
                             AcNum = nodeACEAS("AcNum").InnerText
                             CustName = nodeACEAS("CustName").InnerText
                             AcType = nodeACEAS("AcType").InnerText
@@ -1512,18 +1494,14 @@ Public Class clsXMLtransformation
     Private Function RENVOLINRespToIntegraResCurrency(ByVal xmlDocRENVOLINResponse As System.Xml.XmlDocument, ByVal xmlComeFromIntegra As System.Xml.XmlDocument, ByVal iInterface_Mode As Integer) As System.Xml.XmlDocument
         Dim xmlDocRENVOLINRespToIntegraRes As New System.Xml.XmlDocument
 
-        Dim xmlDocIntegraResponse As New System.Xml.XmlDocument
         Dim nodeRoot As System.Xml.XmlElement
         Dim nodeData As System.Xml.XmlElement
         Dim nodeHeader As System.Xml.XmlElement
         Dim strRootElement As String
         Dim strErrorDesc As String = ""
-        Dim strStatusNodePath As String
-        Dim strErrorNodePath As String
 
         Dim strStatusNode As String
         Dim strErrorNode As String
-        Dim strStatus As String
 
         Dim tempStaffValue1, tempStaffValue2 As String
         Dim strRespCode As String
@@ -1621,12 +1599,9 @@ Public Class clsXMLtransformation
         Dim nodeHeader As System.Xml.XmlElement
         Dim strRootElement As String
         Dim strErrorDesc As String = ""
-        Dim strStatusNodePath As String
-        Dim strErrorNodePath As String
 
         Dim strStatusNode As String
         Dim strErrorNode As String
-        Dim strStatus As String
 
         Dim strRespCode As String
         Dim strRespStatus As String
@@ -1763,12 +1738,9 @@ Public Class clsXMLtransformation
         Dim nodeHeader As System.Xml.XmlElement
         Dim strRootElement As String
         Dim strErrorDesc As String = ""
-        Dim strStatusNodePath As String
-        Dim strErrorNodePath As String
 
         Dim strStatusNode As String
         Dim strErrorNode As String
-        Dim strStatus As String
 
         Dim strRespCode As String
         Dim strRespStatus As String
@@ -1843,12 +1815,9 @@ Public Class clsXMLtransformation
         Dim nodeHeader As System.Xml.XmlElement
         Dim strRootElement As String
         Dim strErrorDesc As String = ""
-        Dim strStatusNodePath As String
-        Dim strErrorNodePath As String
 
         Dim strStatusNode As String
         Dim strErrorNode As String
-        Dim strStatus As String
 
         Dim strRespCode As String
         Dim strRespStatus As String
@@ -1914,12 +1883,9 @@ Public Class clsXMLtransformation
         Dim nodeHeader As System.Xml.XmlElement
         Dim strRootElement As String
         Dim strErrorDesc As String = ""
-        Dim strStatusNodePath As String
-        Dim strErrorNodePath As String
 
         Dim strStatusNode As String
         Dim strErrorNode As String
-        Dim strStatus As String
 
         Dim strRespCode As String
         Dim strRespStatus As String
@@ -1996,12 +1962,9 @@ Public Class clsXMLtransformation
         Dim nodeHeader As System.Xml.XmlElement
         Dim strRootElement As String
         Dim strErrorDesc As String = ""
-        Dim strStatusNodePath As String
-        Dim strErrorNodePath As String
 
         Dim strStatusNode As String
         Dim strErrorNode As String
-        Dim strStatus As String
 
         Dim strRespCode As String
         Dim strRespStatus As String
@@ -2083,12 +2046,7 @@ Public Class clsXMLtransformation
         Dim nodeHeader As System.Xml.XmlElement
         Dim strRootElement As String
         Dim strErrorDesc As String = ""
-        Dim strStatusNodePath As String
-        Dim strErrorNodePath As String
 
-        Dim strRespCode As String
-        Dim strRespStatus As String
-        Dim iRespStatus As Char
 
         Dim strDbRespCode As String
         Dim strDbRespStatus As String
@@ -2244,12 +2202,9 @@ Public Class clsXMLtransformation
         Dim nodeHeader As System.Xml.XmlElement
         Dim strRootElement As String
         Dim strErrorDesc As String = ""
-        Dim strStatusNodePath As String
-        Dim strErrorNodePath As String
 
         Dim strStatusNode As String
         Dim strErrorNode As String
-        Dim strStatus As String
 
         Dim strRespCode As String
         Dim strRespStatus As String
@@ -2323,16 +2278,12 @@ Public Class clsXMLtransformation
     Private Function RENVOLINRespToIntegraResExchangeRate(ByVal xmlDocRENVOLINResponse As System.Xml.XmlDocument, ByVal xmlComeFromIntegra As System.Xml.XmlDocument, ByVal iInterface_Mode As Integer) As System.Xml.XmlDocument
         Dim xmlDocRENVOLINRespToIntegraRes As New System.Xml.XmlDocument
         Dim nodeRoot As System.Xml.XmlElement
-        Dim nodeData As System.Xml.XmlElement
         Dim nodeHeader As System.Xml.XmlElement
         Dim strRootElement As String
         Dim strErrorDesc As String = ""
-        Dim strStatusNodePath As String
-        Dim strErrorNodePath As String
 
         Dim strStatusNode As String
         Dim strErrorNode As String
-        Dim strStatus As String
 
         Dim strRespCode As String
         Dim strRespStatus As String
