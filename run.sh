@@ -8,7 +8,7 @@ pgrep -x mariadbd >/dev/null || service mariadb start
 mysql < db/schema.sql
 dotnet build stubs/SqlServerStandIn/SqlServerStandIn.vbproj
 if ! (exec 3<>/dev/tcp/127.0.0.1/14330) 2>/dev/null; then
-    (cd stubs/SqlServerStandIn/bin/Debug/net48 && nohup mono SqlServerStandIn.exe > SqlServerStandIn.log 2>&1 &)
+    (cd stubs/SqlServerStandIn/bin/Debug/net48; nohup mono SqlServerStandIn.exe > SqlServerStandIn.log 2>&1 &)
     for i in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/14330) 2>/dev/null && break; sleep 0.2; done
 fi
 case "$1" in
