@@ -29,7 +29,7 @@ Public Class clsRENVOLINConnector
     End Enum
 
     ''' <summary>
-    ''' Values match the literal Case labels in GetRENVOLINResponse. The transfer, exchange rate and
+    ''' Values are the interface modes that GetRENVOLINResponse switches on. The transfer, exchange rate and
     ''' charge interfaces sit at 61 to 63 rather than following on from 6, so adding an interface
     ''' means adding a member here, a Case there and a handler below.
     ''' </summary>
@@ -58,25 +58,25 @@ Public Class clsRENVOLINConnector
 
 
             Select Case iInterface_Mode
-                Case 0
+                Case Interface_Name.L3Creatation
                     xmlDocResponse = L3CreatationResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iRequest_Id)
-                Case 1
+                Case Interface_Name.BankCreation
                     xmlDocResponse = BankCreationResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iRequest_Id)
-                Case 2
+                Case Interface_Name.Currency
                     xmlDocResponse = CurrencyResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iRequest_Id)
-                Case 3
+                Case Interface_Name.AccountBalance
                     xmlDocResponse = AccountBalanceResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iRequest_Id)
-                Case 4
+                Case Interface_Name.AccountHold
                     xmlDocResponse = AccountHoldResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iRequest_Id)
-                Case 5
+                Case Interface_Name.AccountUnHold
                     xmlDocResponse = AccountUnHoldResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iRequest_Id)
-                Case 6
+                Case Interface_Name.AccountBalanceTransfer
                     xmlDocResponse = AccountBalanceTransferResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iRequest_Id)
-                Case 61
+                Case Interface_Name.FundTransfer
                     xmlDocResponse = FundTransferResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iRequest_Id)
-                Case 62
+                Case Interface_Name.ExchangeRate
                     xmlDocResponse = ExchangeRateResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iRequest_Id)
-                Case 63
+                Case Interface_Name.ChargeMessageGeneration
                     xmlDocResponse = ChargeMessageResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iRequest_Id)
 
             End Select

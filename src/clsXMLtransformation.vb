@@ -42,7 +42,7 @@ Public Class clsXMLtransformation
     End Enum
 
     ''' <summary>
-    ''' The member values are the plain integers that the Select Case blocks over iInterface_Mode
+    ''' The member values are the interface modes that the Select Case blocks over iInterface_Mode
     ''' switch on, so 61, 62 and 63 are fund transfer, exchange rate and charge message generation.
     ''' Supporting a new interface takes a case in the request-builder switch, the reply switch,
     ''' GetServiceIdByInterface_Mode and CreateRootElementForIntegraResponse.
@@ -102,43 +102,43 @@ Public Class clsXMLtransformation
             ' empty document whose InnerXml is an empty string.
             Select Case iInterface_Mode
 
-                Case 0
+                Case Interface_Name.L3Creatation
                     CreateRequestHeaderBockXml(xmlDocRENVOLINRequest, xmlElementHead, xmlDocIntegraRequest, iInterface_Mode)
                     CreateRequestDataBlockL3CreatationXml(xmlDocRENVOLINRequest, xmlElementDataBlock, xmlDocIntegraRequest)
 
-                Case 1
+                Case Interface_Name.BankCreation
                     CreateRequestHeaderBockXml(xmlDocRENVOLINRequest, xmlElementHead, xmlDocIntegraRequest, iInterface_Mode)
                     CreateRequestDataBlockBankCreationXml(xmlDocRENVOLINRequest, xmlElementDataBlock, xmlDocIntegraRequest)
 
-                Case 2
+                Case Interface_Name.Currency
                     CreateRequestHeaderBockXml(xmlDocRENVOLINRequest, xmlElementHead, xmlDocIntegraRequest, iInterface_Mode)
                     CreateRequestDataBlockCurrencyXml(xmlDocRENVOLINRequest, xmlElementDataBlock, xmlDocIntegraRequest)
 
-                Case 3
+                Case Interface_Name.AccountBalance
                     CreateRequestHeaderBockXml(xmlDocRENVOLINRequest, xmlElementHead, xmlDocIntegraRequest, iInterface_Mode)
                     CreateRequestDataBlockAccountBalanceXml(xmlDocRENVOLINRequest, xmlElementDataBlock, xmlDocIntegraRequest)
 
-                Case 4
+                Case Interface_Name.AccountHold
                     CreateRequestHeaderBockXml(xmlDocRENVOLINRequest, xmlElementHead, xmlDocIntegraRequest, iInterface_Mode)
                     CreateRequestDataBlockAccountHoldXml(xmlDocRENVOLINRequest, xmlElementDataBlock, xmlDocIntegraRequest)
 
-                Case 5
+                Case Interface_Name.AccountUnHold
                     CreateRequestHeaderBockXml(xmlDocRENVOLINRequest, xmlElementHead, xmlDocIntegraRequest, iInterface_Mode)
                     CreateRequestDataBlockAccountUnHoldXml(xmlDocRENVOLINRequest, xmlElementDataBlock, xmlDocIntegraRequest)
 
-                Case 6
+                Case Interface_Name.AccountBalanceTransfer
                     CreateRequestHeaderBockXml(xmlDocRENVOLINRequest, xmlElementHead, xmlDocIntegraRequest, iInterface_Mode)
                     CreateRequestDataBlockAccountBalanceTransferXml(xmlDocRENVOLINRequest, xmlElementDataBlock, xmlDocIntegraRequest)
 
-                Case 61
+                Case Interface_Name.FundTransfer
                     CreateRequestHeaderBockXml(xmlDocRENVOLINRequest, xmlElementHead, xmlDocIntegraRequest, iInterface_Mode)
                     CreateRequestDataBlockFundTransfer(xmlDocRENVOLINRequest, xmlElementDataBlock, xmlDocIntegraRequest)
 
-                Case 62
+                Case Interface_Name.ExchangeRate
                     CreateRequestHeaderBockXml(xmlDocRENVOLINRequest, xmlElementHead, xmlDocIntegraRequest, iInterface_Mode)
                     CreateRequestDataBlockExchangeRateXml(xmlDocRENVOLINRequest, xmlElementDataBlock, xmlDocIntegraRequest)
 
-                Case 63
+                Case Interface_Name.ChargeMessageGeneration
                     CreateRequestHeaderBockXml(xmlDocRENVOLINRequest, xmlElementHead, xmlDocIntegraRequest, iInterface_Mode)
                     CreateRequestDataBlockMessageGenerationXml(xmlDocRENVOLINRequest, xmlElementDataBlock, xmlDocIntegraRequest)
 
@@ -1024,7 +1024,7 @@ Public Class clsXMLtransformation
         Dim objclsRENVOLINConnector As New clsRENVOLINConnector
         Try
             Select Case iInterface_Mode
-                Case 0
+                Case Interface_Name.L3Creatation
                     Dim xmlDocL3CreatationNOBReq As New System.Xml.XmlDocument
                     Dim xmlDocBankCreatationNOBReq As New System.Xml.XmlDocument
                     Dim xmlDocBankCreatationNOBResp As New System.Xml.XmlDocument
@@ -1047,53 +1047,53 @@ Public Class clsXMLtransformation
 
                     ' Second call: the bank request is sent as mode 1. Despite its name, this
                     ' variable receives the reply, which the converter reads for address fields.
-                    xmlDocBankCreatationNOBReq = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocL3CreatationNOBReq, xmlComeFromIntegra, 1, iRequest_Id)
+                    xmlDocBankCreatationNOBReq = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocL3CreatationNOBReq, xmlComeFromIntegra, Interface_Name.BankCreation, iRequest_Id)
                     ' Arguments are passed as first reply, then second reply, matching the
                     ' converter's parameters for the customer-detail reply and the account reply.
                     xmlDocRENVOLINResToIntegra = RENVOLINRespToIntegraResL3Creatation(xmlDocBankCreatationNOBResp, xmlDocBankCreatationNOBReq, xmlComeFromIntegra, iInterface_Mode)
 
                     Exit Select
-                Case 1
+                Case Interface_Name.BankCreation
                     xmlDocRENVOLINResponse = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iInterface_Mode, iRequest_Id)
 
                     xmlDocRENVOLINResToIntegra = RENVOLINRespToIntegraResBankCreation(xmlDocRENVOLINResponse, xmlComeFromIntegra, iInterface_Mode)
                     Exit Select
-                Case 2
+                Case Interface_Name.Currency
                     xmlDocRENVOLINResponse = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iInterface_Mode, iRequest_Id)
 
                     xmlDocRENVOLINResToIntegra = RENVOLINRespToIntegraResCurrency(xmlDocRENVOLINResponse, xmlComeFromIntegra, iInterface_Mode)
                     Exit Select
-                Case 3
+                Case Interface_Name.AccountBalance
                     xmlDocRENVOLINResponse = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iInterface_Mode, iRequest_Id)
 
                     xmlDocRENVOLINResToIntegra = RENVOLINRespToIntegraResAccountBalance(xmlDocRENVOLINResponse, xmlComeFromIntegra, iInterface_Mode)
                     Exit Select
-                Case 4
+                Case Interface_Name.AccountHold
                     xmlDocRENVOLINResponse = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iInterface_Mode, iRequest_Id)
 
                     xmlDocRENVOLINResToIntegra = RENVOLINRespToIntegraResAccountHold(xmlDocRENVOLINResponse, xmlComeFromIntegra, iInterface_Mode)
                     Exit Select
-                Case 5
+                Case Interface_Name.AccountUnHold
                     xmlDocRENVOLINResponse = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iInterface_Mode, iRequest_Id)
 
                     xmlDocRENVOLINResToIntegra = RENVOLINRespToIntegraResAccountUnHold(xmlDocRENVOLINResponse, xmlComeFromIntegra, iInterface_Mode)
                     Exit Select
-                Case 6
+                Case Interface_Name.AccountBalanceTransfer
                     xmlDocRENVOLINResponse = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iInterface_Mode, iRequest_Id)
 
                     xmlDocRENVOLINResToIntegra = RENVOLINRespToIntegraResAccountBalanceTransfer(xmlDocRENVOLINResponse, xmlComeFromIntegra, iInterface_Mode)
                     Exit Select
-                Case 61
+                Case Interface_Name.FundTransfer
                     xmlDocRENVOLINResponse = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iInterface_Mode, iRequest_Id)
 
                     xmlDocRENVOLINResToIntegra = RENVOLINRespToIntegraResFundTransfer(xmlDocRENVOLINResponse, xmlComeFromIntegra, iInterface_Mode)
                     Exit Select
-                Case 62
+                Case Interface_Name.ExchangeRate
                     xmlDocRENVOLINResponse = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iInterface_Mode, iRequest_Id)
 
                     xmlDocRENVOLINResToIntegra = RENVOLINRespToIntegraResExchangeRate(xmlDocRENVOLINResponse, xmlComeFromIntegra, iInterface_Mode)
                     Exit Select
-                Case 63
+                Case Interface_Name.ChargeMessageGeneration
                     xmlDocRENVOLINResponse = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iInterface_Mode, iRequest_Id)
 
                     xmlDocRENVOLINResToIntegra = RENVOLINRespToIntegraResMessageGeneration(xmlDocRENVOLINResponse, xmlComeFromIntegra, iInterface_Mode)
@@ -2405,19 +2405,19 @@ Public Class clsXMLtransformation
     ''' </summary>
     Private Function CheckRENVOLINResponse(ByVal xmlRENVOLINResponse As System.Xml.XmlDocument, ByVal iInterface_Mode As Integer) As System.Xml.XmlDocument
         Select Case iInterface_Mode
-            Case 0
+            Case Interface_Name.L3Creatation
 
-            Case 1
+            Case Interface_Name.BankCreation
 
-            Case 2
+            Case Interface_Name.Currency
 
-            Case 3
+            Case Interface_Name.AccountBalance
 
-            Case 4
+            Case Interface_Name.AccountHold
 
-            Case 5
+            Case Interface_Name.AccountUnHold
 
-            Case 6
+            Case Interface_Name.AccountBalanceTransfer
 
         End Select
 
@@ -2509,19 +2509,19 @@ Public Class clsXMLtransformation
         Dim strInterfaceName As String = ""
 
         Select Case iInterface_Mode
-            Case 0
+            Case Interface_Name.L3Creatation
                 strInterfaceName = "GetCustomerDetail"
-            Case 1
+            Case Interface_Name.BankCreation
                 strInterfaceName = "GetBankDetails"
-            Case 2
+            Case Interface_Name.Currency
                 strInterfaceName = "GetCurrencyRate"
-            Case 3
+            Case Interface_Name.AccountBalance
                 strInterfaceName = "GetAccountBalance"
-            Case 4
+            Case Interface_Name.AccountHold
                 strInterfaceName = "SetAccountHold"
-            Case 5
+            Case Interface_Name.AccountUnHold
                 strInterfaceName = "SetAccountUnHold"
-            Case 6
+            Case Interface_Name.AccountBalanceTransfer
                 strInterfaceName = "SetBalanceTransfer"
         End Select
 
@@ -2543,25 +2543,25 @@ Public Class clsXMLtransformation
         'FINP - Financial
 
         Select Case iInterface_Mode
-            Case 0
+            Case Interface_Name.L3Creatation
                 strServiceId = "ENQR" ' Customer Detail
-            Case 1
+            Case Interface_Name.BankCreation
                 strServiceId = "ENQR" ' Bank Detail
-            Case 2
+            Case Interface_Name.Currency
                 strServiceId = "ENQR" ' Currency
-            Case 62
+            Case Interface_Name.ExchangeRate
                 strServiceId = "ENQR" ' Currency
-            Case 3
+            Case Interface_Name.AccountBalance
                 strServiceId = "ENQR" ' Account Balance
-            Case 4
+            Case Interface_Name.AccountHold
                 strServiceId = "NFIN" ' Account Hold
-            Case 5
+            Case Interface_Name.AccountUnHold
                 strServiceId = "NFIN" ' Account UnHold
-            Case 6
+            Case Interface_Name.AccountBalanceTransfer
                 strServiceId = "FINP" ' Account BalanceTransfer
-            Case 61
+            Case Interface_Name.FundTransfer
                 strServiceId = "FINP" ' Funds Transfer
-            Case 63
+            Case Interface_Name.ChargeMessageGeneration
                 strServiceId = "UTLN" 'Message Generation
 
         End Select
@@ -2705,25 +2705,25 @@ Public Class clsXMLtransformation
         Dim stRecPath As String = ""
 
         Select Case iInterface_Mode
-            Case 0
+            Case Interface_Name.L3Creatation
                 strRootNodeResponse = "GetCustomerDetails"
-            Case 1
+            Case Interface_Name.BankCreation
                 strRootNodeResponse = "GetBankDetails"
-            Case 2
+            Case Interface_Name.Currency
                 strRootNodeResponse = "GetCurrencyRate"
-            Case 3
+            Case Interface_Name.AccountBalance
                 strRootNodeResponse = "GetAccountBalance"
-            Case 4
+            Case Interface_Name.AccountHold
                 strRootNodeResponse = "SetAccountHold"
-            Case 5
+            Case Interface_Name.AccountUnHold
                 strRootNodeResponse = "SetAccountUnHold"
-            Case 6
+            Case Interface_Name.AccountBalanceTransfer
                 strRootNodeResponse = "SetBalanceTransfer"
-            Case 61
+            Case Interface_Name.FundTransfer
                 strRootNodeResponse = "SetFundTransfer"
-            Case 62
+            Case Interface_Name.ExchangeRate
                 strRootNodeResponse = "SetExchangeRate"
-            Case 63
+            Case Interface_Name.ChargeMessageGeneration
                 strRootNodeResponse = "SetChargeMessageGeneration"
         End Select
 
