@@ -242,15 +242,14 @@ Public Class clsRENVOLINConnector
             objMQAdapter.SendRequest(xmlDocRENVOLINRequest.InnerXml)
 
             xmlstring = objMQAdapter.GetResponse()
-            ' Builds the exact declaration text, with double quotes and upper-case UTF-8, that is
-            ' removed from the reply. A declaration written any other way, for example with single
-            ' quotes, is left in the string that goes to LoadXml.
-            Dim y = "<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & "?>"
 
             ' Saved before the declaration is stripped, so the stored record holds the reply
             ' exactly as the queue returned it. The record is kept even if LoadXml then fails.
             objclsDBUpdate.SaveRequestResponseXML(iRequest_ID, 3, xmlstring)
-            xmlstring = xmlstring.Replace(y, "")
+            ' Removes only this exact declaration text, with double quotes and upper-case UTF-8.
+            ' A declaration written any other way, for example with single quotes, is left in the
+            ' string that goes to LoadXml.
+            xmlstring = xmlstring.Replace("<?xml version=""1.0"" encoding=""UTF-8""?>", "")
 
 
             xmlDocResponse.LoadXml(xmlstring)

@@ -204,7 +204,7 @@ Public Class clsXMLtransformation
             ' XFR and UTLN gives CUFU. A mode with no service mapping sends empty strings for
             ' both.
             ServiceId = GetServiceIdByInterface_Mode(iInterface_Mode)
-            ModuleId = GetModuleIdByServiceId(GetServiceIdByInterface_Mode(iInterface_Mode))
+            ModuleId = GetModuleIdByServiceId(ServiceId)
 
             MachineId = GetSingleNodeTextbyNodePath(xmlComeFromIntegra, "/Header/MachineId")
 
@@ -338,15 +338,12 @@ Public Class clsXMLtransformation
         Dim DataElementTo As System.Xml.XmlElement
         Dim DataElementFrom As System.Xml.XmlElement
 
-        ' Despite their names, DataElementTo receives FromCurrency and DataElementFrom receives
-        ' ToCurrency; what matters to the host is only the order in which the two Data elements
-        ' are appended.
         EXRATE = AddXMLNode(xmlDocRENVOLINRequest, parentNodeDataBlock, "EXRATE", "")
-        DataElementTo = AddXMLNode(xmlDocRENVOLINRequest, EXRATE, "Data", "")
         DataElementFrom = AddXMLNode(xmlDocRENVOLINRequest, EXRATE, "Data", "")
+        DataElementTo = AddXMLNode(xmlDocRENVOLINRequest, EXRATE, "Data", "")
 
-        AddXMLNode(xmlDocRENVOLINRequest, DataElementTo, "TxnCur", FromCurrency.Trim()) 'OK
-        AddXMLNode(xmlDocRENVOLINRequest, DataElementFrom, "TxnCur", ToCurrency.Trim()) 'OK
+        AddXMLNode(xmlDocRENVOLINRequest, DataElementFrom, "TxnCur", FromCurrency.Trim()) 'OK
+        AddXMLNode(xmlDocRENVOLINRequest, DataElementTo, "TxnCur", ToCurrency.Trim()) 'OK
 
         Return True
     End Function
@@ -815,7 +812,7 @@ Public Class clsXMLtransformation
                 ' Only the exact text 1 adds the charges leg; 0, an empty value or any other text
                 ' skips it. When it is 1, ChargesAmount and ChargesIncomeAccount must both exist
                 ' or the read throws.
-                If ndChargesCheck.InnerText.ToString() = "1" Then
+                If ndChargesCheck.InnerText = "1" Then
 
                     ChargesAmount = GetSingleNodeTextbyNodePath(xmlComeFromIntegra, "/Data/ChargesAmount")
                     ChargesAmount = ChangeAmount20Digit(ChargesAmount).Replace(".", "")
@@ -1025,13 +1022,13 @@ Public Class clsXMLtransformation
         Try
             Select Case iInterface_Mode
                 Case Interface_Name.L3Creatation
-                    Dim xmlDocL3CreatationNOBReq As New System.Xml.XmlDocument
                     Dim xmlDocBankCreatationNOBReq As New System.Xml.XmlDocument
                     Dim xmlDocBankCreatationNOBResp As New System.Xml.XmlDocument
+                    Dim xmlDocL3CreatationNOBResp As New System.Xml.XmlDocument
                     ' Mode 0 needs both customer details and account details. Building the second
                     ' request creates a new request row and resets iTxnRefNum, after the first
                     ' request has already been built with the original id.
-                    xmlDocL3CreatationNOBReq = GenerateBankCreateionXMLByL3CreationXML(xmlComeFromIntegra)
+                    xmlDocBankCreatationNOBReq = GenerateBankCreateionXMLByL3CreationXML(xmlComeFromIntegra)
 
                     ' The mode 0 request is stored again with code 2 against the original request
                     ' id, just before sending.
@@ -1039,18 +1036,18 @@ Public Class clsXMLtransformation
 
                     ' First call: the mode 0 request goes out with mode 0, and its reply is what
                     ' the converter reads for customer fields.
-                    xmlDocBankCreatationNOBResp = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iInterface_Mode, iRequest_Id)
+                    xmlDocL3CreatationNOBResp = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocRENVOLINRequest, xmlComeFromIntegra, iInterface_Mode, iRequest_Id)
 
                     ' The built bank request is stored with code 4 against the original request id
                     ' before it is sent.
-                    objclsDBUpdate.SaveRequestResponseXML(iRequest_Id, 4, xmlDocL3CreatationNOBReq.InnerXml)
+                    objclsDBUpdate.SaveRequestResponseXML(iRequest_Id, 4, xmlDocBankCreatationNOBReq.InnerXml)
 
-                    ' Second call: the bank request is sent as mode 1. Despite its name, this
-                    ' variable receives the reply, which the converter reads for address fields.
-                    xmlDocBankCreatationNOBReq = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocL3CreatationNOBReq, xmlComeFromIntegra, Interface_Name.BankCreation, iRequest_Id)
+                    ' Second call: the bank request is sent as mode 1, and its reply is what the
+                    ' converter reads for address fields.
+                    xmlDocBankCreatationNOBResp = objclsRENVOLINConnector.GetRENVOLINResponse(xmlDocBankCreatationNOBReq, xmlComeFromIntegra, Interface_Name.BankCreation, iRequest_Id)
                     ' Arguments are passed as first reply, then second reply, matching the
                     ' converter's parameters for the customer-detail reply and the account reply.
-                    xmlDocRENVOLINResToIntegra = RENVOLINRespToIntegraResL3Creatation(xmlDocBankCreatationNOBResp, xmlDocBankCreatationNOBReq, xmlComeFromIntegra, iInterface_Mode)
+                    xmlDocRENVOLINResToIntegra = RENVOLINRespToIntegraResL3Creatation(xmlDocL3CreatationNOBResp, xmlDocBankCreatationNOBResp, xmlComeFromIntegra, iInterface_Mode)
 
                     Exit Select
                 Case Interface_Name.BankCreation
@@ -1549,7 +1546,7 @@ Public Class clsXMLtransformation
 
                     tempStaffValue1 = nodeList(0)("StaffSellRate").InnerText
                     tempStaffValue2 = nodeList(1)("StaffBuyRate").InnerText
-                    ExRateRate = Convert.ToDouble(Convert.ToDouble(tempStaffValue1.Trim()) / Convert.ToDouble(tempStaffValue2.Trim()))
+                    ExRateRate = Convert.ToDouble(tempStaffValue1.Trim()) / Convert.ToDouble(tempStaffValue2.Trim())
 
                 ElseIf strTransType.ToUpper = "S" Then
 
@@ -1557,7 +1554,7 @@ Public Class clsXMLtransformation
                     ' buy rate over second entry's sell rate.
                     tempStaffValue1 = nodeList(0)("StaffBuyRate").InnerText
                     tempStaffValue2 = nodeList(1)("StaffSellRate").InnerText
-                    ExRateRate = Convert.ToDouble(Convert.ToDouble(tempStaffValue1.Trim()) / Convert.ToDouble(tempStaffValue2.Trim()))
+                    ExRateRate = Convert.ToDouble(tempStaffValue1.Trim()) / Convert.ToDouble(tempStaffValue2.Trim())
 
                 End If
 
